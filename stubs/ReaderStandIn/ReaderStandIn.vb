@@ -215,8 +215,7 @@ Module ReaderStandIn
                 For i As Integer = 1 To cmd.Length - 1
                     records.Add(6)
                     records.Add(cmd(i))
-                    Dim value As Integer = Register(cmd(i))
-                    records.AddRange(New Byte() {CByte(value >> 24 And &HFF), CByte(value >> 16 And &HFF), CByte(value >> 8 And &HFF), CByte(value And &HFF)})
+                    records.AddRange(BigEndian(Register(cmd(i)), 4))
                 Next
                 records.Add(0)
                 Return records.ToArray()
@@ -225,10 +224,10 @@ Module ReaderStandIn
                 Console.WriteLine("signal for " & (cmd(1) * 256 + cmd(2)) & " ms, toggling every " & (cmd(3) * 256 + cmd(4)) & " ms, mask " & cmd(5))
                 Return New Byte() {}
             Case &H51
-                Return New Byte() {CByte(inputVoltage >> 8), CByte(inputVoltage And &HFF), CByte(transmitterVoltage >> 8), CByte(transmitterVoltage And &HFF), CByte(antennaVoltage >> 8), CByte(antennaVoltage And &HFF), phase}
+                Return BigEndian(inputVoltage, 2).Concat(BigEndian(transmitterVoltage, 2)).Concat(BigEndian(antennaVoltage, 2)).Concat({phase}).ToArray()
             Case &H8F
                 If cmd(1) <> 1 Then Return Nothing
-                Return New Byte() {CByte(antennaVoltage >> 8), CByte(antennaVoltage And &HFF), phase, cpFdx, cpHdx, 0}
+                Return BigEndian(antennaVoltage, 2).Concat({phase, cpFdx, cpHdx, CByte(0)}).ToArray()
             Case &H88
                 ' Tuning brings the antenna's phase back to 0.
                 phase = 0
@@ -237,6 +236,14 @@ Module ReaderStandIn
                 Return Advanced(cmd)
         End Select
         Return Nothing
+    End Function
+
+    Private Function BigEndian(ByVal value As Integer, ByVal count As Integer) As Byte()
+        Dim bytes(count - 1) As Byte
+        For i As Integer = 0 To count - 1
+            bytes(i) = CByte((value >> (8 * (count - 1 - i))) And &HFF)
+        Next
+        Return bytes
     End Function
 
     Private Function Register(ByVal number As Byte) As Integer
