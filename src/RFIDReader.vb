@@ -563,8 +563,12 @@ Public Class RFIDReader
             PowerControlAuto = False
         End If
 
-        notifier = New NotificationListener
-        notifier.StartReceivingNotifications()
+        If bUseNotifier Then
+            notifier = New NotificationListener
+            notifier.StartReceivingNotifications()
+        Else
+            powerState = New CPowerState
+        End If
 
     End Sub
 

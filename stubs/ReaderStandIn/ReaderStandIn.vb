@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Win32
 
 ''' <summary>
 ''' Stand-in for the animal-ID RFID reader device on the far end of the serial line (one end of a
@@ -15,6 +16,9 @@ Imports System.IO
 '''   line TEXT                                            TEXT and CR LF, without a frame
 '''   phase N                                              the antenna's phase, 0 to 255
 ''' It prints each frame it receives (rx) and sends (tx) as hex, and each input line it has handled.
+''' Given the host's end of the pair as a second argument, it acts as the USB reader: while it runs
+''' it is listed the way Windows CE's device manager lists a loaded driver, at
+''' HKLM\Drivers\Active\&lt;nn&gt; with a Key that ends in PRIRETRA_CDC and the Name "&lt;host end&gt;:".
 ''' </summary>
 Module ReaderStandIn
 
@@ -53,6 +57,7 @@ Module ReaderStandIn
         Dim receiver As New Threading.Thread(Sub() ReceiveFrames(input))
         receiver.IsBackground = True
         receiver.Start()
+        If args.Length > 1 Then ListAsUsbDriver(args(1))
         Console.WriteLine("ready on " & args(0))
         Dim line As String = Console.ReadLine()
         Do While line IsNot Nothing
@@ -60,6 +65,19 @@ Module ReaderStandIn
             Console.WriteLine("< " & line)
             line = Console.ReadLine()
         Loop
+    End Sub
+
+    Private Sub ListAsUsbDriver(ByVal hostPort As String)
+        Dim n As Integer = 1
+        Do While Registry.LocalMachine.OpenSubKey("Drivers\Active\" & n.ToString("00")) IsNot Nothing
+            n += 1
+        Loop
+        Dim entry As String = "Drivers\Active\" & n.ToString("00")
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(entry)
+            key.SetValue("Key", "Drivers\USB\ClientDrivers\PRIRETRA_CDC")
+            key.SetValue("Name", hostPort & ":")
+        End Using
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Registry.LocalMachine.DeleteSubKeyTree(entry, False)
     End Sub
 
     Private Sub HandleInput(ByVal line As String)

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Microsoft.Win32
 
 Public Class HandheldTests
@@ -32,6 +33,59 @@ Public Class HandheldTests
         Dim started As DateTime = DateTime.Now
         Assert.Equal("", modRegistry.usbGetComPort("PRIRETRA_CDC", 300))
         Assert.True((DateTime.Now - started).TotalMilliseconds >= 300)
+    End Sub
+
+    <Fact>
+    Public Sub Air300FindsTheListedUsbReaderAndSwitchesItsPower()
+        Using standIn As New ReaderStandInFixture(True)
+            Dim reader As New RFIDReader(RFIDReader.ReaderModelId.AIR300)
+            reader.CatchPortOpenException = RFIDReader.PortOpenErrorHandling.DO_NOT_CATCH
+            reader.PortOpen = True
+            Try
+                Assert.True(reader.PortOpen)
+                Assert.Equal(standIn.HostPort, reader.PortName)
+                Assert.True(reader.PowerSupply)
+                Assert.True(reader.DtrEnable)
+                Dim version As String = Nothing
+                Assert.True(reader.GetVersion(version))
+                Assert.Equal("ReaderStandIn 1.0", version)
+            Finally
+                reader.PortOpen = False
+            End Try
+            Assert.False(reader.PortOpen)
+            Assert.False(reader.PowerSupply)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Air300WithNoReaderListedGivesUpAndCutsThePower()
+        Dim reader As New RFIDReader(RFIDReader.ReaderModelId.AIR300)
+        reader.CatchPortOpenException = RFIDReader.PortOpenErrorHandling.CATCH_NO_ERROR_MESSAGE
+        Dim started As DateTime = DateTime.Now
+        reader.PortOpen = True
+        Assert.True((DateTime.Now - started).TotalMilliseconds >= 3000)
+        Assert.False(reader.PortOpen)
+        Assert.False(reader.PowerSupply)
+    End Sub
+
+    <Fact>
+    Public Sub EepromInfoIsReadWholeOrByFieldAndMissingWithoutItsFile()
+        Dim info As String = "Manufacturer Model=AIR300" & vbCrLf & "Serial Number=0815" & vbCrLf
+        Dim file As String = Path.GetTempFileName()
+        System.IO.File.WriteAllText(file, info)
+        Environment.SetEnvironmentVariable("PRIRETRA_EEPROM_FILE", file)
+        Try
+            Dim reader As New RFIDReader()
+            Assert.Equal(info, reader.WAP_read_eeprom_info())
+            Assert.Equal("0815", reader.WAP_read_eeprom_info("Serial Number"))
+            Assert.Equal("", reader.WAP_read_eeprom_info("Serial"))
+            Assert.Equal(0, modEEProm.TestEepromDll())
+            System.IO.File.Delete(file)
+            Assert.True(modEEProm.TestEepromDll() < 0)
+            Assert.Equal("", reader.WAP_read_eeprom_info())
+        Finally
+            Environment.SetEnvironmentVariable("PRIRETRA_EEPROM_FILE", Nothing)
+        End Try
     End Sub
 
 End Class

@@ -3,6 +3,7 @@ Imports System.IO
 
 ''' <summary>
 ''' A pseudo-terminal pair from socat, the reader stand-in on one end; RFIDReader opens HostPort.
+''' As the USB reader, the stand-in lists HostPort in the registry for usbGetComPort.
 ''' </summary>
 Public Class ReaderStandInFixture
     Implements IDisposable
@@ -13,6 +14,10 @@ Public Class ReaderStandInFixture
     Private ReadOnly output As New List(Of String)
 
     Public Sub New()
+        Me.New(False)
+    End Sub
+
+    Friend Sub New(ByVal usb As Boolean)
         Dim dir As String = Path.Combine(Path.GetTempPath(), "priretra-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         HostPort = Path.Combine(dir, "host")
@@ -23,7 +28,7 @@ Public Class ReaderStandInFixture
             Assert.True((DateTime.Now - started).TotalSeconds < 10, "socat made no pty pair")
             Threading.Thread.Sleep(50)
         Loop
-        Dim info As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ReaderStandIn.exe") & " " & readerPort)
+        Dim info As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ReaderStandIn.exe") & " " & readerPort & If(usb, " " & HostPort, ""))
         info.UseShellExecute = False
         info.RedirectStandardInput = True
         info.RedirectStandardOutput = True
