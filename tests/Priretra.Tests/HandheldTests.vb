@@ -88,4 +88,16 @@ Public Class HandheldTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OffWindowsCeSoundsBeepInsteadOfCallingCoreDll()
+        Dim reader As New RFIDReader()
+        Assert.Null(Record.Exception(Sub() reader.PlaySound(RFIDReader.Sound.SCANGOOD)))
+        Assert.Null(Record.Exception(Sub() reader.PlaySound("BeepScanError")))
+    End Sub
+
+    <Fact>
+    Public Sub AssemblyVersionIsTheLibrarysVersion()
+        Assert.Equal(GetType(RFIDReader).Assembly.GetName().Version.ToString(), New RFIDReader().AssemblyVersion())
+    End Sub
+
 End Class
