@@ -2,7 +2,9 @@
  * A pty has no modem lines: TIOCMGET and TIOCMSET fail with ENOTTY, so Mono's SerialPort.Open,
  * which sets DTR and RTS through them, throws. Preloaded (LD_PRELOAD), this library answers
  * TIOCMGET, TIOCMSET, TIOCMBIS and TIOCMBIC from a bit set kept per file descriptor wherever
- * the real ioctl fails with ENOTTY or EINVAL, and passes every other call on. */
+ * the real ioctl fails with ENOTTY or EINVAL, and passes every other call on. The reader at the
+ * far end is powered through RTS and raises CTS (power good) while it has power: TIOCMGET reports
+ * CTS set exactly while the stored RTS bit is set, never from the stored bits. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <errno.h>
@@ -25,7 +27,7 @@ int ioctl(int fd, unsigned long request, ...)
         return rc;
     unsigned int *bits = arg;
     switch (request) {
-    case TIOCMGET: *bits = lines[fd]; return 0;
+    case TIOCMGET: *bits = (lines[fd] & ~TIOCM_CTS) | (lines[fd] & TIOCM_RTS ? TIOCM_CTS : 0); return 0;
     case TIOCMSET: lines[fd] = *bits; return 0;
     case TIOCMBIS: lines[fd] |= *bits; return 0;
     case TIOCMBIC: lines[fd] &= ~*bits; return 0;

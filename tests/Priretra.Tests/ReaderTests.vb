@@ -57,15 +57,22 @@ Public Class ReaderTests
         Dim plain As RFIDReader = OpenReader()
         Assert.True(plain.PortOpen)
         Assert.False(plain.PowerSupply)
+        Assert.False(plain.PowerGood())
+        plain.PowerSupply = True
+        Assert.True(plain.PowerGood())
+        plain.PowerSupply = False
+        Assert.False(plain.PowerGood())
         plain.PortOpen = False
         Assert.False(plain.PortOpen)
 
         Dim powered As RFIDReader = OpenReader(RFIDReader.ReaderModelId.AIR200)
         Assert.True(powered.PowerControlAuto)
         Assert.True(powered.PowerSupply)
+        Assert.True(powered.PowerGood())
         powered.PortOpen = False
         Assert.False(powered.PortOpen)
         Assert.False(powered.PowerSupply)
+        Assert.Throws(Of InvalidOperationException)(Function() powered.PowerGood())
     End Sub
 
     <Fact>
