@@ -767,12 +767,12 @@ Public Class RFIDReader
 
     Private Sub openSerialPort()
 
-        ' USB always starts from a fresh SerialPort, so a Baudrate, PortName or DtrEnable set
-        ' before opening is discarded, and the name comes from usbGetComPort. UART reuses the
-        ' existing object and its settings.
+        ' USB starts from a fresh SerialPort unless the port is already open, so a Baudrate,
+        ' PortName or DtrEnable set before opening is discarded, and the name comes from
+        ' usbGetComPort. UART reuses the existing object and its settings.
         Select Case ConnectionType
             Case ConnectionTypes.USB_CDC
-                newSerialPort()
+                If Not sp_isOpen() Then newSerialPort()
                 openSerialPort_USB()
             Case Else
                 If serialPort Is Nothing Then
@@ -2333,7 +2333,7 @@ Public Class RFIDReader
 
         Dim result() As Byte = New Byte() {}
         Dim res As Boolean
-        Dim reducedLen As Byte
+        Dim reducedLen As Integer
         Dim rece() As Byte
 
         res = GetMsg(cmd, &H12, uid6(0), uid6(1), uid6(2), uid6(3), uid6(4), uid6(5), indexStartBlock, blockCount)

@@ -269,7 +269,7 @@ Public Class NotificationListener
         Dim q As DEVDETAIL
         Dim t As POWER_BROADCAST
 
-        Dim retVal As Integer = 0
+        Dim retVal As UInt32 = 0
         ' An upper bound of 2 gives three slots, one for each EventType from Exit to
         ' PowerNotification.
         Dim eventHandles(2) As IntPtr
@@ -308,15 +308,19 @@ Public Class NotificationListener
 
         eventHandles(EventType.PowerNotification) = CreateMsgQueue(Nothing, options)
         If (eventHandles(EventType.PowerNotification) = IntPtr.Zero) Then
+            StopDeviceNotifications(hdiDeviceNotifications)
+            CloseMsgQueue(hmsgqDeviceNotifications)
             Exit Sub
         End If
 
         ' PBT_RESUME messages are requested as well. They reach only PowerNotificationEvent,
         ' because the handler below reacts only to PBT_TRANSITION.
         Dim hPowerNotifications As IntPtr = RequestPowerNotifications(eventHandles(EventType.PowerNotification), PowerBroadcastType.PBT_TRANSITION Or PowerBroadcastType.PBT_RESUME)
-        If (eventHandles(EventType.PowerNotification) = IntPtr.Zero) Then
+        If (hPowerNotifications = IntPtr.Zero) Then
             'Faliure cleanup
+            StopDeviceNotifications(hdiDeviceNotifications)
             CloseMsgQueue(hmsgqDeviceNotifications)
+            CloseMsgQueue(eventHandles(EventType.PowerNotification))
             Exit Sub
         End If
 
@@ -356,6 +360,8 @@ Public Class NotificationListener
             'Faliure cleanup
             StopDeviceNotifications(hdiDeviceNotifications)
             CloseMsgQueue(hmsgqDeviceNotifications)
+            StopPowerNotifications(hPowerNotifications)
+            CloseMsgQueue(eventHandles(EventType.PowerNotification))
             CloseHandle(hExitEvent)
             hExitEvent = IntPtr.Zero
             Exit Sub
@@ -372,19 +378,15 @@ Public Class NotificationListener
                         If ReadMsgQueue(hmsgqDeviceNotifications, ptrData, dwNumBytes, dwNumRead, 0, dwFlags) = True Then
                             Dim fb As DEVDETAIL = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptrData, GetType(DEVDETAIL)), DEVDETAIL)
                             Runtime.InteropServices.Marshal.Copy(ptrData, b_data, 0, dwNumRead)
-                            ' DeviceAttached and DeviceDetached fire only while
-                            ' DeviceNotificationEvent has at least one handler.
-                            If Not DeviceNotificationEventEvent Is Nothing Then
-                                ' The name starts at byte &H1C = 28: Guid 16 + dwReserved 4 +
-                                ' fAttached 4 + cbName 4. cbName is a byte count of UTF-16 text,
-                                ' so 10 bytes gives 5 characters, and NUL characters are stripped.
-                                Dim strDeviceName = System.Text.Encoding.Unicode.GetString(b_data, &H1C, fb.cbName).Replace(Chr(0), "")
-                                If fb.fAttached = True Then
-                                    RaiseEvent DeviceAttached(strDeviceName)
-                                Else
-                                    RaiseEvent DeviceDetached(strDeviceName)
-                                End If
-
+                            ' The name starts at byte &H1C = 28: Guid 16 + dwReserved 4 +
+                            ' fAttached 4 + cbName 4. cbName is a byte count of UTF-16 text,
+                            ' so 10 bytes gives 5 characters, and NUL characters are stripped.
+                            Dim strDeviceName = System.Text.Encoding.Unicode.GetString(b_data, &H1C, fb.cbName).Replace(Chr(0), "")
+                            RaiseEvent DeviceNotificationEvent(strDeviceName, fb.fAttached)
+                            If fb.fAttached = True Then
+                                RaiseEvent DeviceAttached(strDeviceName)
+                            Else
+                                RaiseEvent DeviceDetached(strDeviceName)
                             End If
                         End If
                     Case EventType.[Exit]
@@ -434,6 +436,7 @@ Public Class NotificationListener
             CloseMsgQueue(eventHandles(EventType.PowerNotification))
             CloseHandle(hExitEvent)
             hExitEvent = IntPtr.Zero
+            LocalFree(ptrData)
         End If
 
     End Sub
@@ -469,6 +472,7 @@ Public Class NotificationListener
     ''' Return 0 on success.
     ''' Return NOT 0 in the case of error:
     ''' ERROR_FILE_NOT_FOUND is thread is not receiving notifications.
+    ''' WAIT_TIMEOUT if the listener did not finish within one second.
     ''' </returns>
     Public Function StopReceivingNotifications() As Integer
         Dim retVal As Integer = 0
@@ -478,13 +482,17 @@ Public Class NotificationListener
         End If
 
         ' Setting the exit event makes the listener leave its wait. It then releases its queues,
-        ' notifications and the event on its own way out.
+        ' notifications and the event on its own way out. A listener that has only just started
+        ' is given time to create the event first.
+        Do While hExitEvent = IntPtr.Zero AndAlso thread.IsAlive
+            System.Threading.Thread.Sleep(10)
+        Loop
         EventModify(hExitEvent, EventAction.EVENT_SET)
         ' The listener gets up to one second to finish. The thread reference is cleared even on
         ' timeout, so a later start relies on the exit-event check at the top of the listener to
         ' retire the old one.
         If thread.Join(1000) = False Then
-            retVal = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
+            retVal = WAIT_TIMEOUT
         End If
         thread = Nothing
         Return retVal

@@ -3,6 +3,22 @@ Imports Microsoft.Win32
 
 Public Class HandheldTests
 
+    Private Declare Ansi Function readlink Lib "libc" (ByVal path As String, ByVal buffer As Byte(), ByVal size As IntPtr) As Integer
+
+    ''' <summary>
+    ''' How many of this process's file descriptors are open on the device that the port links to.
+    ''' </summary>
+    Private Shared Function HandlesTo(ByVal port As String) As Integer
+        Dim device As String = LinkTarget(port)
+        Return Directory.GetFiles("/proc/self/fd").Count(Function(fd) LinkTarget(fd) = device)
+    End Function
+
+    Private Shared Function LinkTarget(ByVal path As String) As String
+        Dim buffer(4095) As Byte
+        Dim length As Integer = readlink(path, buffer, New IntPtr(buffer.Length))
+        Return If(length < 0, "", Text.Encoding.ASCII.GetString(buffer, 0, length))
+    End Function
+
     <Fact>
     Public Sub OffWindowsCeTheHandheldIsThisMachine()
         Dim reader As New RFIDReader()
@@ -49,11 +65,17 @@ Public Class HandheldTests
                 Dim version As String = Nothing
                 Assert.True(reader.GetVersion(version))
                 Assert.Equal("ReaderStandIn 1.0", version)
+                ' Opening the open port again keeps it, powered, on its one handle.
+                reader.PortOpen = True
+                Assert.True(reader.PortOpen)
+                Assert.True(reader.PowerSupply)
+                Assert.Equal(1, HandlesTo(standIn.HostPort))
             Finally
                 reader.PortOpen = False
             End Try
             Assert.False(reader.PortOpen)
             Assert.False(reader.PowerSupply)
+            Assert.Equal(0, HandlesTo(standIn.HostPort))
         End Using
     End Sub
 

@@ -38,9 +38,6 @@ Public Class NotificationListenerTests
         End SyncLock
     End Sub
 
-    Private Sub IgnoreDevice(ByVal name As String, ByVal attached As Boolean)
-    End Sub
-
     ''' <summary>
     ''' Posts until a queue takes the message: the listener makes its queues on its own thread.
     ''' </summary>
@@ -76,17 +73,13 @@ Public Class NotificationListenerTests
     End Sub
 
     <Fact>
-    Public Sub DeviceChangesAreRaisedOnlyWhileDeviceNotificationEventHasAHandler()
+    Public Sub DeviceChangesRaiseDeviceNotificationEventAndAttachedOrDetached()
         Deliver(Function() PostDeviceNotification("COM5:", True))
-        ' The device queue comes first in the listener's wait, so this later broadcast is handled
-        ' after the attach.
-        Deliver(Function() PostPowerBroadcast(PBT_TRANSITION, PowerState.POWER_STATE_IDLE))
-        Assert.Equal({"notification 00100000", "changed 00100000"}, RaisedOnceThereAre(2))
+        Assert.Equal({"attached COM5:"}, RaisedOnceThereAre(1))
 
-        AddHandler listener.DeviceNotificationEvent, AddressOf IgnoreDevice
-        Deliver(Function() PostDeviceNotification("COM5:", True))
+        AddHandler listener.DeviceNotificationEvent, Sub(name, attached) Add("device " & name & " " & attached.ToString())
         Deliver(Function() PostDeviceNotification("COM5:", False))
-        Assert.Equal({"notification 00100000", "changed 00100000", "attached COM5:", "detached COM5:"}, RaisedOnceThereAre(4))
+        Assert.Equal({"attached COM5:", "device COM5: False", "detached COM5:"}, RaisedOnceThereAre(3))
     End Sub
 
     <Fact>
