@@ -1666,7 +1666,7 @@ Public Class RFIDReader
         ' TagNumberString is filled. It gets every byte except CR LF, including the leading STX
         ' character of an ISO 24631 line. TagNumber64BitHex stays empty, so the formatting
         ' functions return this string unchanged.
-        m_TagInfo.TagType = &H7F
+        m_TagInfo.TagType = TransponderType.UNKNOWN
         m_TagInfo.TimeStamp = Now()
         For i As Integer = 0 To rxCount_private - 3
             m_TagInfo.TagNumberString = m_TagInfo.TagNumberString & Chr(rxBuffer_private(i))
@@ -1745,7 +1745,7 @@ Public Class RFIDReader
     Private Function checkFramelessFormat_ISO24631() As Boolean
 
         If rxCount_private <> 25 Then Return False
-        If (Not rxBuffer_private(0) = 2) Then Return False
+        If (Not rxBuffer_private(0) = STX) Then Return False
         Return checkFramelessFormat_numeric(1, 22)
 
     End Function
@@ -1896,7 +1896,7 @@ Public Class RFIDReader
                 CalcCRC8(rxCRC, b)
                 If (expectedMsgID = 0) Then
                     'empfang von command response has a higher priority
-                    If (rxCount_private = 25) And (rxBuffer_private(23) = 13) Then
+                    If (rxCount_private = 25) And (rxBuffer_private(23) = CR) Then
                         If evalPrivateRxBuffer() Then
                             Me.Clear()
                         End If
@@ -1974,7 +1974,7 @@ Public Class RFIDReader
         For i = 0 To bytesToSend.GetUpperBound(0)
             Select Case bytesToSend(i)
                 Case STX, ETX, DLE
-                    sendBuf(pos) = &H10
+                    sendBuf(pos) = DLE
                     pos += 1
             End Select
             sendBuf(pos) = bytesToSend(i)
@@ -1994,9 +1994,9 @@ Public Class RFIDReader
         ' at 0.
         Select Case CRC
             Case STX, ETX, DLE
-                sendBuf(pos) = &H10
+                sendBuf(pos) = DLE
                 pos += 1
-                CalcCRC8(CRC, &H10)
+                CalcCRC8(CRC, DLE)
         End Select
         sendBuf(pos) = CRC
         pos += 1
@@ -2050,7 +2050,7 @@ Public Class RFIDReader
         Dim lenInfo As Integer = rxBuffer_public(4 + lenTagID)
 
         ClearTagInfo()
-        m_TagInfo.TagType = &H7F
+        m_TagInfo.TagType = TransponderType.UNKNOWN
         m_TagInfo.TimeStamp = Now()
 
         Select Case lenInfo - 1
@@ -2300,7 +2300,7 @@ Public Class RFIDReader
         '                                   for HDX the whole UID
         ' *****************************************************************************
 
-        Return Adv_read_uid(&HD0)
+        Return Adv_read_uid(MessageId.ADV_CMD_FDX)
 
     End Function
 
@@ -2311,7 +2311,7 @@ Public Class RFIDReader
         'Cmd[0]:           0xD0/D1     Read Whole UID, for FDX the Country Code, National ID (including DataBlock flag),
         '                              for HDX the whole UID
         '*****************************************************************************
-        Return Adv_read_uid(&HD1)
+        Return Adv_read_uid(MessageId.ADV_CMD_HDX)
 
     End Function
 
@@ -2368,7 +2368,7 @@ Public Class RFIDReader
         '*****************************************************************************
 
 
-        Return Adv_read_data(&HD0, indexStartBlock, blockCount, uid6)
+        Return Adv_read_data(MessageId.ADV_CMD_FDX, indexStartBlock, blockCount, uid6)
 
     End Function
 
@@ -2384,7 +2384,7 @@ Public Class RFIDReader
         'Cmd[9]:         Block Count             Block Count
         '*****************************************************************************
 
-        Return Adv_read_data(&HD1, indexStartBlock, blockCount, uid6)
+        Return Adv_read_data(MessageId.ADV_CMD_HDX, indexStartBlock, blockCount, uid6)
 
     End Function
 
@@ -2426,7 +2426,7 @@ Public Class RFIDReader
         'Cmd[8]:         Index Block                 Index of Block
         'Cmd[9]:         Data (4 Bytes)              Data
 
-        Return Adv_write_block(&HD0, indexBlock, uid6, data4)
+        Return Adv_write_block(MessageId.ADV_CMD_FDX, indexBlock, uid6, data4)
 
     End Function
 
@@ -2440,7 +2440,7 @@ Public Class RFIDReader
         'Cmd[8]:         Index Block                 Index of Block
         'Cmd[9]:         Data (4 Bytes)              Data
 
-        Return Adv_write_block(&HD1, indexBlock, uid6, data4)
+        Return Adv_write_block(MessageId.ADV_CMD_HDX, indexBlock, uid6, data4)
 
     End Function
 
@@ -2479,7 +2479,7 @@ Public Class RFIDReader
         'Cmd[8]:         Index Block                 Index of Block 
         '*****************************************************************************
 
-        Return Adv_lock_block(&HD0, indexBlock, uid6)
+        Return Adv_lock_block(MessageId.ADV_CMD_FDX, indexBlock, uid6)
 
     End Function
 
@@ -2494,7 +2494,7 @@ Public Class RFIDReader
         'Cmd[8]:         Index Block                 Index of Block 
         '*****************************************************************************
 
-        Return Adv_lock_block(&HD1, indexBlock, uid6)
+        Return Adv_lock_block(MessageId.ADV_CMD_HDX, indexBlock, uid6)
 
     End Function
 
@@ -2630,7 +2630,7 @@ Public Class RFIDReader
         Dim res As Boolean
         Dim rece() As Byte = New Byte() {}
 
-        res = GetData(rece, &H51)
+        res = GetData(rece, MessageId.ASR_Device_Check)
         If Not res Then Exit Function
 
         If rece.Length < 7 Then Exit Function
@@ -2661,7 +2661,7 @@ Public Class RFIDReader
         Dim res As Boolean
         Dim rece() As Byte = New Byte() {}
 
-        res = GetData(rece, &H8F, antennaNumber)
+        res = GetData(rece, MessageId.ASR_Get_AntennaStatus, antennaNumber)
         If Not res Then Exit Function
 
         If rece.Length < 6 Then Exit Function
