@@ -425,7 +425,7 @@ Public Class RFIDReader
         End Select
 
         If System.Environment.OSVersion.Platform = PlatformID.WinCE Then
-            WCE_PlaySound(FileName, IntPtr.Zero, CInt(Fix(&H20001)))
+            WCE_PlaySound(FileName, IntPtr.Zero, &H20001)
         Else
             Beep()
         End If
@@ -433,7 +433,7 @@ Public Class RFIDReader
 
     Public Sub PlaySound(ByVal Filename As String)
         If System.Environment.OSVersion.Platform = PlatformID.WinCE Then
-            WCE_PlaySound(Filename, IntPtr.Zero, CInt(Fix(&H20001)))
+            WCE_PlaySound(Filename, IntPtr.Zero, &H20001)
         Else
             Beep()
         End If
@@ -742,26 +742,26 @@ Public Class RFIDReader
 
 
         serialPort = New SerialPort
-        Dim en2 As SerialPort = serialPort
-        en2.Encoding = System.Text.Encoding.Default
+        With serialPort
+            .Encoding = System.Text.Encoding.Default
 
-        en2.Handshake = System.IO.Ports.Handshake.None
+            .Handshake = System.IO.Ports.Handshake.None
 
-        en2.StopBits = StopBits.One
+            .StopBits = StopBits.One
 
-        ' 8 databits 1 stopbit no handshake -> default
-        en2.DataBits = 8
+            ' 8 databits 1 stopbit no handshake -> default
+            .DataBits = 8
 
-        ' no parity
-        en2.Parity = Parity.None
+            ' no parity
+            .Parity = Parity.None
 
-        ' baudrate default 
-        en2.BaudRate = 9600
+            ' baudrate default 
+            .BaudRate = 9600
 
-        ' set the readbuffer to a 4k readbuffer
-        en2.ReadBufferSize = 4096
+            ' set the readbuffer to a 4k readbuffer
+            .ReadBufferSize = 4096
 
-        en2 = Nothing
+        End With
 
     End Sub
 
@@ -2638,12 +2638,12 @@ Public Class RFIDReader
         ' Voltages are big-endian 16-bit pairs; for example, &H01, &H2C gives 300. At least 7
         ' payload bytes are required, otherwise the function returns False and deviceCheck is
         ' unchanged.
-        deviceCheck.inputVoltage = CInt(rece(0) * 256 + rece(1))
-        deviceCheck.transmitterVoltage = CInt(rece(2) * 256 + rece(3))
-        deviceCheck.antennaVoltage = CInt(rece(4) * 256 + rece(5))
+        deviceCheck.inputVoltage = rece(0) * 256 + rece(1)
+        deviceCheck.transmitterVoltage = rece(2) * 256 + rece(3)
+        deviceCheck.antennaVoltage = rece(4) * 256 + rece(5)
         ' The phase byte is read as signed, but only values above 128 wrap: 200 becomes −56, while
         ' 128 stays +128, so the range is −127..128.
-        deviceCheck.phase = CInt(rece(6))
+        deviceCheck.phase = rece(6)
 
         'manipulate the phase by treating it as an signed int
         If deviceCheck.phase > 128 Then deviceCheck.phase -= 256
@@ -2669,15 +2669,15 @@ Public Class RFIDReader
         ' At least 6 payload bytes are required, otherwise the function returns False and
         ' antennaStatus is unchanged. The phase has the same −127..128 range as in
         ' ASR_Device_Check.
-        antennaStatus.antennaVoltage = CInt(rece(0) * 256 + rece(1))
-        antennaStatus.phase = CInt(rece(2))
+        antennaStatus.antennaVoltage = rece(0) * 256 + rece(1)
+        antennaStatus.phase = rece(2)
 
         'manipulate the phase by treating it as an signed int
         If antennaStatus.phase > 128 Then antennaStatus.phase -= 256
 
-        antennaStatus.cp_fdx = CByte(rece(3))
-        antennaStatus.cp_hdx = CByte(rece(4))
-        antennaStatus.info = CByte(rece(5))
+        antennaStatus.cp_fdx = rece(3)
+        antennaStatus.cp_hdx = rece(4)
+        antennaStatus.info = rece(5)
 
         Return res
 
@@ -2802,7 +2802,6 @@ Public Class RFIDReader
 
         sendMsg.Add(&H0)
 
-        Dim dbg As Byte() = sendMsg.ToArray
         Return GetMsg(sendMsg.ToArray)
     End Function
 

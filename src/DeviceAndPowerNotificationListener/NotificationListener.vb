@@ -266,8 +266,6 @@ Public Class NotificationListener
 
     Private Sub ListenToNotificationsThread()
         Dim b_data() As Byte
-        Dim q As DEVDETAIL
-        Dim t As POWER_BROADCAST
 
         Dim retVal As UInt32 = 0
         ' An upper bound of 2 gives three slots, one for each EventType from Exit to
