@@ -2147,20 +2147,20 @@ Public Class RFIDReader
         Dim CCD As Decimal
         Dim NBF As Int32
         Dim UserField As Integer
-        Dim res_str, cDay, cmonth, cyear, cHour, cMin, cSec As String
+        Dim res_str, cDay, cmonth, cYear, cHour, cMin, cSec As String
 
         IsoTags.hexToIso(TagInfo.TagNumber64BitHex, CCD, NIC, Ani, RTC, UserField, RES, NBF)
         res_str = Chr(StartCharacter) & Format(Ani, "0") & Format(RTC, "0") & Format(UserField, "00") & Format(RES, "00") & Format(NBF, "0") & Format(CCD, "000") & Format(NIC, "000000000000")
         If (TimeStamp) Then
             ' Digits are emitted in the order year (Year Mod 100), month, day, hour, minute,
             ' second, two each. For example, a read at 14:05:09 ends in 140509.
-            cDay = Format(TagInfo.TimeStamp.Year Mod 100, "00")
+            cYear = Format(TagInfo.TimeStamp.Year Mod 100, "00")
             cmonth = Format(TagInfo.TimeStamp.Month, "00")
-            cyear = Format(TagInfo.TimeStamp.Day, "00")
+            cDay = Format(TagInfo.TimeStamp.Day, "00")
             cHour = Format(TagInfo.TimeStamp.Hour, "00")
             cMin = Format(TagInfo.TimeStamp.Minute, "00")
             cSec = Format(TagInfo.TimeStamp.Second, "00")
-            res_str = res_str + cDay + cmonth + cyear + cHour + cMin + cSec
+            res_str = res_str + cYear + cmonth + cDay + cHour + cMin + cSec
 
         End If
         res_str = res_str & vbCrLf

@@ -374,14 +374,14 @@ Public Class NotificationListener
                         ' A timeout of 0 suits this read because the wait only returns here once
                         ' the queue already holds a message.
                         If ReadMsgQueue(hmsgqDeviceNotifications, ptrData, dwNumBytes, dwNumRead, 0, dwFlags) = True Then
-                            Dim fb As DEVDETAIL = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptrData, GetType(DEVDETAIL)), DEVDETAIL)
+                            Dim detail As DEVDETAIL = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptrData, GetType(DEVDETAIL)), DEVDETAIL)
                             Runtime.InteropServices.Marshal.Copy(ptrData, b_data, 0, dwNumRead)
                             ' The name starts at byte &H1C = 28: Guid 16 + dwReserved 4 +
                             ' fAttached 4 + cbName 4. cbName is a byte count of UTF-16 text,
                             ' so 10 bytes gives 5 characters, and NUL characters are stripped.
-                            Dim strDeviceName = System.Text.Encoding.Unicode.GetString(b_data, &H1C, fb.cbName).Replace(Chr(0), "")
-                            RaiseEvent DeviceNotificationEvent(strDeviceName, fb.fAttached)
-                            If fb.fAttached = True Then
+                            Dim strDeviceName = System.Text.Encoding.Unicode.GetString(b_data, &H1C, detail.cbName).Replace(Chr(0), "")
+                            RaiseEvent DeviceNotificationEvent(strDeviceName, detail.fAttached)
+                            If detail.fAttached = True Then
                                 RaiseEvent DeviceAttached(strDeviceName)
                             Else
                                 RaiseEvent DeviceDetached(strDeviceName)
@@ -391,26 +391,26 @@ Public Class NotificationListener
                         Exit Do
                     Case EventType.PowerNotification
                         If ReadMsgQueue(eventHandles(retVal), ptrData, dwNumBytes, dwNumRead, 0, dwFlags) = True Then
-                            Dim ft As POWER_BROADCAST = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptrData, GetType(POWER_BROADCAST)), POWER_BROADCAST)
+                            Dim broadcast As POWER_BROADCAST = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptrData, GetType(POWER_BROADCAST)), POWER_BROADCAST)
                             Runtime.InteropServices.Marshal.Copy(ptrData, b_data, 0, dwNumRead)
                             If Not PowerNotificationEventEvent Is Nothing Then
                                 ' Flags are shown as eight hex digits, for example POWER_STATE_ON
                                 ' becomes "00010000".
-                                RaiseEvent PowerNotificationEvent(String.Format("{0:X8}", ft.Flags))
+                                RaiseEvent PowerNotificationEvent(String.Format("{0:X8}", broadcast.Flags))
                             End If
 
-                            Select Case ft.Message
+                            Select Case broadcast.Message
                                 Case PowerBroadcastType.PBT_TRANSITION
                                     ' Every event here is raised on the background listener
                                     ' thread. Handlers that touch controls must marshal back to
                                     ' the UI thread themselves.
-                                    RaiseEvent PowerStateChanged(ft.Flags)
+                                    RaiseEvent PowerStateChanged(broadcast.Flags)
 
-                                    If (ft.Flags And PowerState.POWER_STATE_SUSPEND) = PowerState.POWER_STATE_SUSPEND Then
+                                    If (broadcast.Flags And PowerState.POWER_STATE_SUSPEND) = PowerState.POWER_STATE_SUSPEND Then
                                         RaiseEvent PowerSuspend()
                                     End If
 
-                                    If (ft.Flags And PowerState.POWER_STATE_ON) = PowerState.POWER_STATE_ON Then
+                                    If (broadcast.Flags And PowerState.POWER_STATE_ON) = PowerState.POWER_STATE_ON Then
                                         RaiseEvent PowerOn()
                                     End If
 
