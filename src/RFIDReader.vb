@@ -246,10 +246,8 @@ Public Class RFIDReader
         Dim data As Byte() = New Byte(0) {}
         data(0) = 0
 
-        Dim dataToSend As Byte() = data
-
         Try
-            serialPort.Write(dataToSend, 0, dataToSend.Length)
+            serialPort.Write(data, 0, data.Length)
             res = True
         Catch ex As Exception
             logError(logEventConstants.err_write_after_open, ex.Message)
